@@ -556,8 +556,10 @@ Public Class clsSendMail
             RaiseEvent SMTPExceptionNET(sfrEx.StatusCode, LastErrorMessage)
             ' aFailedRecipients is a field passed ByRef, so a COM handler that reassigns the array
             ' also changes what FailedReceipientsNET receives next.
+            RaiseEvent FailedReceipients(aFailedRecipients)
             RaiseEvent FailedReceipients2(aFailedRecipients)
             RaiseEvent FailedReceipientsNET(aFailedRecipients)
+            RaiseEvent FailedReceipients2NET(aFailedRecipients)
 
             ' A partial failure still counts as sent. For example, with 3 recipients across To, CC
             ' and BCC and 2 rejected, this returns True and SendSuccesful is raised too. It
@@ -582,8 +584,10 @@ Public Class clsSendMail
             RaiseEvent SMTPExceptionNET(sfEx.StatusCode, LastErrorMessage)
             ReDim aFailedRecipients(0)
             aFailedRecipients(0) = sfEx.FailedRecipient
+            RaiseEvent FailedReceipients(aFailedRecipients)
             RaiseEvent FailedReceipients2(aFailedRecipients)
             RaiseEvent FailedReceipientsNET(aFailedRecipients)
+            RaiseEvent FailedReceipients2NET(aFailedRecipients)
 
             ' With a single rejected address, the send is reported as successful whenever the
             ' message had other recipients. For example, To a@x and CC b@x with b@x rejected

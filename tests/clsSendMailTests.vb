@@ -97,6 +97,7 @@ Public Class clsSendMailTests
     Public Sub RefusedRecipients_PartialFailureStillSends()
         Assert.True(NewMail("good@example.com;bad@example.com").Send())
         Assert.Contains("bad@example.com", Assert.Single(Failed))
+        Assert.Equal(Failed, Failed2)
         Assert.Equal({SmtpStatusCode.MailboxUnavailable}, Errors)
         Assert.Equal(1, Successes)
         Assert.Equal({"good@example.com"}, Assert.Single(Server.Messages).Recipients)
@@ -107,6 +108,7 @@ Public Class clsSendMailTests
 
         Assert.True(NewMail("good@example.com;bad1@example.com;bad2@example.com").Send())
         Assert.Equal(2, Failed.Length)
+        Assert.Equal(Failed, Failed2)
         Assert.Contains("bad1@example.com", Mail.LastErrorMessage)
         Assert.Contains("bad2@example.com", Mail.LastErrorMessage)
         Assert.Equal(1, Successes)
