@@ -77,6 +77,7 @@ Public Class clsSendMailTests
         Dim content As New IO.MemoryStream()
         part.Content.DecodeTo(content)
         Assert.Equal("attached text", Text.Encoding.UTF8.GetString(content.ToArray()))
+        IO.File.Delete(file)
     End Sub
 
     <Fact>
