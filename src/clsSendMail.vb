@@ -412,13 +412,8 @@ Public Class clsSendMail
             mMessage = New MailMessage()
             'Set Sender
             If mFrom <> "" Then
-                ' This writes the address into the field itself. From then on FromDisplayName
-                ' returns the address, and a later change to From leaves the old name in place.
-                If mFromName = "" Then
-                    mFromName = mFrom
-                End If
-
-                Dim maFrom As New MailAddress(mFrom, mFromName, Encoding.UTF8)
+                ' Without a display name the address stands as its own name.
+                Dim maFrom As New MailAddress(mFrom, If(mFromName = "", mFrom, mFromName), Encoding.UTF8)
 
                 mMessage.From = maFrom
             End If
@@ -520,6 +515,10 @@ Public Class clsSendMail
             LastErrorMessage = ex.Message
             RaiseEvent SMTPException(0, LastErrorMessage)
             RaiseEvent SMTPExceptionNET(CType(0, SmtpStatusCode), LastErrorMessage)
+            ' Closes the attachment files already opened for this message.
+            If mMessage IsNot Nothing Then
+                mMessage.Dispose()
+            End If
             Throw
         End Try
 
