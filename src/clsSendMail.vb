@@ -514,7 +514,7 @@ Public Class clsSendMail
             Send = False
             LastErrorMessage = ex.Message
             RaiseEvent SMTPException(0, LastErrorMessage)
-            RaiseEvent SMTPExceptionNET(CType(0, SmtpStatusCode), LastErrorMessage)
+            RaiseEvent SMTPExceptionNET(0, LastErrorMessage)
             ' Closes the attachment files already opened for this message.
             If mMessage IsNot Nothing Then
                 mMessage.Dispose()
@@ -620,9 +620,7 @@ Public Class clsSendMail
                                 ex.InnerException.Message
             End If
 
-            ' -1 is the numeric value of SmtpStatusCode.GeneralFailure, so both events carry the
-            ' same code.
-            RaiseEvent SMTPException(-1, LastErrorMessage)
+            RaiseEvent SMTPException(SmtpStatusCode.GeneralFailure, LastErrorMessage)
             RaiseEvent SMTPExceptionNET(SmtpStatusCode.GeneralFailure, LastErrorMessage)
             Send = False
 
