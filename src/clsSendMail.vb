@@ -367,7 +367,7 @@ Public Class clsSendMail
         Try
             ' The constructor throws for Nothing, for an empty string and for malformed text. "Ann
             ' <a@x>" is accepted.
-            Dim mAddress As System.Net.Mail.MailAddress = New System.Net.Mail.MailAddress(mFromMail)
+            Dim address As New MailAddress(mFromMail)
         Catch ex As Exception
             Return False
         End Try
