@@ -5,7 +5,7 @@ Imports System.Text
 ''' <summary>
 '''    SendMailToolSet - clsSendMail.vb
 ''' </summary>
-''' <remarks>Send Mail Using SMPT</remarks>
+''' <remarks>Send Mail Using SMTP</remarks>
 <System.Runtime.InteropServices.ComSourceInterfaces(GetType(_clsSendMailNETEvents))>
 <System.Runtime.InteropServices.Guid("AE741326-62A7-4E5F-8359-41BB4BE21EBB")>
 <System.Runtime.InteropServices.ComVisible(True)>
